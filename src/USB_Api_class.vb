@@ -187,7 +187,7 @@ Friend Class USB_Api_class
     ' --*/
 
     <DllImport("FSLwinusb", CharSet:=CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> _
-    Public Shared Function usb_SetPipePolicy(ByVal PipeID As Byte, ByVal PolicyType As UInt32, ByVal ValueLength As UInt32, ByRef Value As Object) As Boolean
+    Public Shared Function usb_SetPipePolicy(ByVal PipeID As Byte, ByVal PolicyType As UInt32, ByVal ValueLength As UInt32, ByRef Value As UInt32) As Boolean
 
     End Function
 
