@@ -227,6 +227,12 @@ Public Class SimpleUSB
         If _DeviceConnected = False Then
             Return STATUS_CODE.DEVICE_DISCONNECTED
         End If
+        'Verificamos que no haya ninguna operación en progreso
+        If _ContinueReading = True Then
+            ' Only one background read may run at a time, and StopReadingInterruptEndpoint must
+            ' end it before another starts.
+            Return STATUS_CODE.ANOTHER_EP_IS_BEING_READ
+        End If
         'Configuramos los datos antes de empezar
         Me._CurrentEndpointRead = Endpoint
         Me._CurrentReadDataLength = DataLength
@@ -235,13 +241,6 @@ Public Class SimpleUSB
         ' The endpoint number is used as an index minus one, so endpoint N must be the Nth
         ' endpoint descriptor of the interface.
         Dim Direction As Boolean = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(_CurrentEndpointRead - 1).bEndpointAddress.EndpointDirectionIsOut
-
-        'Verificamos que no haya ninguna operación en progreso
-        If _ContinueReading = True Then
-            ' Only one background read may run at a time, and StopReadingInterruptEndpoint must
-            ' end it before another starts.
-            Return STATUS_CODE.ANOTHER_EP_IS_BEING_READ
-        End If
 
         'Verificamos que sea IN
         If Direction = False Then
