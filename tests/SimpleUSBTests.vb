@@ -6,7 +6,7 @@ Public Class SimpleUSBTests
     Implements IDisposable
 
     Const DeviceGuid As String = "5f3d2c1a-8b7e-4c6d-9a0b-1c2d3e4f5a6b"
-    Dim _DevicePath As String = Path.Combine(Path.GetTempPath(), "SimpleUSBTests-device.txt")
+    Dim _DevicePath As String = AppDomain.CurrentDomain.BaseDirectory & "plugged-device.txt"
     Dim _Library As String = AppDomain.CurrentDomain.BaseDirectory & "FSLwinusb.dll"
     Dim _USB As New SimpleUSB.SimpleUSB With {.GUID = New Guid(DeviceGuid)}
     Dim _Connects, _Disconnects, _Reads, _Exceptions As Integer
