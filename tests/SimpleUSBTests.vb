@@ -86,7 +86,7 @@ Public Class SimpleUSBTests
     End Sub
 
     <Fact>
-    Public Sub UnpluggingDisconnectsAndReplugginReconnects()
+    Public Sub UnpluggingDisconnectsAndRepluggingReconnects()
         Connect()
         File.Delete(_DevicePath)
         Assert.True(WaitFor(Function() _Disconnects > 0))
