@@ -12,6 +12,9 @@ Public Class SimpleUSBTests
     Dim _Connects, _Disconnects, _Reads, _Exceptions As Integer
 
     Public Sub New()
+        ' Mono starts a Windows Forms timer only on a thread that already has a message queue, and
+        ' xunit may run a test on another thread than the one before: pumping once makes that queue.
+        Application.DoEvents()
         Environment.SetEnvironmentVariable("FSLWINUSB_DEVICE", _DevicePath)
         File.Copy(AppDomain.CurrentDomain.BaseDirectory & "device.txt", _DevicePath, True)
         AddHandler _USB.onDeviceConnect, Sub() _Connects += 1
