@@ -238,9 +238,12 @@ Public Class SimpleUSB
         Me._CurrentReadDataLength = DataLength
         ' DataLength 64 gives indices 0 to 63. DataLength 0 gives an empty array.
         ReDim _InBuffer(DataLength - 1)
-        ' The endpoint number is used as an index minus one, so endpoint N must be the Nth
-        ' endpoint descriptor of the interface.
-        Dim Direction As Boolean = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(_CurrentEndpointRead - 1).bEndpointAddress.EndpointDirectionIsOut
+        'Buscamos el endpoint que se requiere
+        Dim EpIndex As Integer = SearchEndpoint(_CurrentEndpointRead)
+        If EpIndex = -1 Then
+            Return STATUS_CODE.INVALID_ENDPOINT_NUMBER
+        End If
+        Dim Direction As Boolean = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).bEndpointAddress.EndpointDirectionIsOut
 
         'Verificamos que sea IN
         If Direction = False Then
@@ -570,15 +573,16 @@ Public Class SimpleUSB
         Try
             Dim PipeInfo As USB_Api_class.WINUSB_PIPE_INFORMATION
             Dim Parameter As Integer = 0
+            Dim EpIndex As Integer = SearchEndpoint(_CurrentEndpointRead)
 
             'Obtenemos la información del canal de lectura, para saber si 
             'el EP está configurado como bulk o interrupt
 
             'Obtenemos los datos que se necesitan
-            PipeInfo.Interval = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(_CurrentEndpointRead - 1).bInterval
-            PipeInfo.MaximumPacketSize = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(_CurrentEndpointRead - 1).wMaxPacketSize
-            PipeInfo.PipeId = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(_CurrentEndpointRead - 1).bEndpointAddress.bEndpointAddress
-            PipeInfo.PipeType = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(_CurrentEndpointRead - 1).bmAttributes.TransferType
+            PipeInfo.Interval = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).bInterval
+            PipeInfo.MaximumPacketSize = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).wMaxPacketSize
+            PipeInfo.PipeId = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).bEndpointAddress.bEndpointAddress
+            PipeInfo.PipeType = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).bmAttributes.TransferType
 
             'Leemos indefinidamente hasta que se detenga con esta operación o se pida otra lectura
             If USB_Api_class.usb_ReadPipe(PipeInfo.PipeId, _InBuffer, Me._CurrentReadDataLength, Parameter) AndAlso Parameter > 0 Then

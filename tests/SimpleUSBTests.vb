@@ -146,6 +146,7 @@ Public Class SimpleUSBTests
         Assert.Equal(STATUS_CODE.DEVICE_DISCONNECTED, _USB.StartReadingInterruptEndPoint(1, 4))
         Connect()
         Assert.Equal(STATUS_CODE.INVALID_ENDPOINT_DIRECTION, _USB.StartReadingInterruptEndPoint(2, 4))
+        Assert.Equal(STATUS_CODE.INVALID_ENDPOINT_NUMBER, _USB.StartReadingInterruptEndPoint(9, 4))
         Assert.Equal(STATUS_CODE.SUCCESS, _USB.StartReadingInterruptEndPoint(1, 4))
         Assert.Equal(STATUS_CODE.ANOTHER_EP_IS_BEING_READ, _USB.StartReadingInterruptEndPoint(3, 8))
         _USB.WriteData(2, New Byte() {5, 6, 7, 8}, 4)
