@@ -249,7 +249,10 @@ Public Class SimpleUSB
         If Direction = False Then
             'Iniciamos el proceso
             _ContinueReading = True
-            Me.BackgroundWorkerReadInterrupt.RunWorkerAsync()
+            ' A worker still busy with a stopped read is restarted by RunWorkerCompleted.
+            If Me.BackgroundWorkerReadInterrupt.IsBusy = False Then
+                Me.BackgroundWorkerReadInterrupt.RunWorkerAsync()
+            End If
             Return STATUS_CODE.SUCCESS
         Else
             Me._LastErrorString = "Endpoint direction is out"

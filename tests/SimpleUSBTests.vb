@@ -169,6 +169,11 @@ Public Class SimpleUSBTests
         ' No background read is left to take the data.
         _USB.SetTimeOut(3, 500)
         Assert.Equal(STATUS_CODE.SUCCESS, _USB.ReadBulkEndpoint(3, New Byte(0) {}, 1))
+        ' A read starts again at once, before the stopped one has completed.
+        Assert.Equal(STATUS_CODE.SUCCESS, _USB.StartReadingInterruptEndPoint(1, 4))
+        WaitFor(Function() False, 300)
+        Assert.Equal(STATUS_CODE.SUCCESS, _USB.StopReadingInterruptEndpoint())
+        Assert.Equal(STATUS_CODE.SUCCESS, _USB.StartReadingInterruptEndPoint(1, 4))
     End Sub
 
     ''' <summary>
