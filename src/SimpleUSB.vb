@@ -557,7 +557,9 @@ Public Class SimpleUSB
             Me._DeviceConnected = USB_Api_class.usb_QueryDeviceInformation(1, [ulong], InBuffer)
             If _DeviceConnected = False Then
                 ' Polling restarts so that replugging the device reconnects it automatically.
-                ' onDeviceDisconnect is raised here without calling usb_Free.
+                ' onDeviceDisconnect is raised here without calling usb_Free. The background read
+                ' ends, and StartReadingInterruptEndPoint starts it again once reconnected.
+                _ContinueReading = False
                 TimerInit.Start()
                 TimerDeviceIsAlive.Stop()
                 RaiseEvent onDeviceDisconnect()

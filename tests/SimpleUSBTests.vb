@@ -91,11 +91,19 @@ Public Class SimpleUSBTests
     <Fact>
     Public Sub UnpluggingDisconnectsAndRepluggingReconnects()
         Connect()
+        Assert.Equal(STATUS_CODE.SUCCESS, _USB.StartReadingInterruptEndPoint(1, 4))
         File.Delete(_DevicePath)
         Assert.True(WaitFor(Function() _Disconnects > 0))
         Assert.False(_USB.DeviceConnected)
+        ' Unplugging ends the background read: no more failed reads, and it can start again.
+        Dim ReadsAtUnplug As Integer = _Reads
+        WaitFor(Function() False, 300)
+        Assert.Equal(ReadsAtUnplug, _Reads)
         File.Copy(AppDomain.CurrentDomain.BaseDirectory & "device.txt", _DevicePath)
         Assert.True(WaitFor(Function() _Connects > 1))
+        Assert.Equal(STATUS_CODE.SUCCESS, _USB.StartReadingInterruptEndPoint(1, 4))
+        _USB.WriteData(2, New Byte() {1}, 1)
+        Assert.True(WaitFor(Function() _Reads > ReadsAtUnplug))
     End Sub
 
     <Fact>
