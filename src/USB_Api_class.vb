@@ -192,7 +192,7 @@ Friend Class USB_Api_class
     End Function
 
     <DllImport("FSLwinusb", CharSet:=CharSet.Ansi, ExactSpelling:=True, SetLastError:=True)> _
-    Public Shared Function usb_GetPipePolicy(ByVal PipeID As Byte, ByVal PolicyType As UInt32, ByRef ValueLength As UInt32, ByRef Value As Object) As Boolean
+    Public Shared Function usb_GetPipePolicy(ByVal PipeID As Byte, ByVal PolicyType As UInt32, ByRef ValueLength As UInt32, ByRef Value As UInt32) As Boolean
 
     End Function
 
