@@ -596,12 +596,16 @@ Public Class SimpleUSB
 
         Catch ex As Exception
             Me._LastErrorString = ex.Message
-            RaiseEvent onExceptionCatch()
+            ' RunWorkerCompleted raises onExceptionCatch, off the worker thread.
+            e.Result = ex
         End Try
 
     End Sub
     '/*Esta función es invocada cuando se termina de ejecutar la funcion BackgroundWorkerReadInterrupt_DoWork*/
     Private Sub BackgroundWorkerReadInterrupt_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerReadInterrupt.RunWorkerCompleted
+        If TypeOf e.Result Is Exception Then
+            RaiseEvent onExceptionCatch()
+        End If
         'Llamamos la función nuevamente siempre que la variable ContinueReading sea True
         '/*Esto es solo si el dispositivo sigue conectado*/
         If _ContinueReading = True Then
