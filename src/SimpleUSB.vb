@@ -467,6 +467,7 @@ Public Class SimpleUSB
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
             If disposing AndAlso components IsNot Nothing Then
+                CloseConnection()
                 components.Dispose()
             End If
         Finally
