@@ -203,7 +203,7 @@ Public Class SimpleUSB
         EndpointAddress = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(i).bEndpointAddress.bEndpointAddress
 
         'Enviamos los datos
-        If USB_Api_class.usb_SetPipePolicy(EndpointAddress, 3, 4, TimeOut) = True Then
+        If USB_Api_class.usb_SetPipePolicy(EndpointAddress, USB_Api_class.PIPE_TRANSFER_TIMEOUT, 4, TimeOut) = True Then
             Return STATUS_CODE.SUCCESS
         Else
             Return STATUS_CODE.POLICIES_ERROR
