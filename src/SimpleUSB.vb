@@ -551,11 +551,10 @@ Public Class SimpleUSB
     Private Sub TimerDeviceIsAliveTick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimerDeviceIsAlive.Tick
         Try
             Dim InBuffer() As Byte
-            ' The brackets let the keyword ulong be used as a variable name.
-            Dim [ulong] As Long = 1
+            Dim BufferLength As ULong = 1
             ReDim InBuffer(3)
             '/*Intentamos obtener datos de la verificación*/
-            Me._DeviceConnected = USB_Api_class.usb_QueryDeviceInformation(1, [ulong], InBuffer)
+            Me._DeviceConnected = USB_Api_class.usb_QueryDeviceInformation(1, BufferLength, InBuffer)
             If _DeviceConnected = False Then
                 ' Polling restarts so that replugging the device reconnects it automatically.
                 ' onDeviceDisconnect is raised here without calling usb_Free. The background read
