@@ -577,7 +577,7 @@ Public Class SimpleUSB
 
         Try
             Dim PipeInfo As USB_Api_class.WINUSB_PIPE_INFORMATION
-            Dim Parameter As Integer = 0
+            Dim BytesRead As Integer = 0
             Dim EpIndex As Integer = SearchEndpoint(_CurrentEndpointRead)
 
             'Obtenemos la información del canal de lectura, para saber si 
@@ -590,8 +590,8 @@ Public Class SimpleUSB
             PipeInfo.PipeType = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).bmAttributes.TransferType
 
             'Leemos indefinidamente hasta que se detenga con esta operación o se pida otra lectura
-            If USB_Api_class.usb_ReadPipe(PipeInfo.PipeId, _InBuffer, Me._CurrentReadDataLength, Parameter) AndAlso Parameter > 0 Then
-                Me._ReceivedBytes = Parameter
+            If USB_Api_class.usb_ReadPipe(PipeInfo.PipeId, _InBuffer, Me._CurrentReadDataLength, BytesRead) AndAlso BytesRead > 0 Then
+                Me._ReceivedBytes = BytesRead
             End If
 
         Catch ex As Exception
