@@ -243,10 +243,10 @@ Public Class SimpleUSB
         If EpIndex = -1 Then
             Return STATUS_CODE.INVALID_ENDPOINT_NUMBER
         End If
-        Dim Direction As Boolean = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).bEndpointAddress.EndpointDirectionIsOut
+        Dim DirectionIsOut As Boolean = _DeviceDescriptor.Configurations(_CurrentConfiguration).Interfaces(_CurrentInterface).Endpoints(EpIndex).bEndpointAddress.EndpointDirectionIsOut
 
         'Verificamos que sea IN
-        If Direction = False Then
+        If DirectionIsOut = False Then
             'Iniciamos el proceso
             _ContinueReading = True
             ' A worker still busy with a stopped read is restarted by RunWorkerCompleted.
