@@ -1,5 +1,5 @@
 ''' <summary>
-''' Each job of SimpleUSB, on the FSLwinusb stand-in of stubs/ and a device file that the tests
+''' What SimpleUSB does, tried on the FSLwinusb stand-in of stubs/ and a device file that the tests
 ''' write. The stand-in is one per process, so these tests run one after another.
 ''' </summary>
 Public Class SimpleUSBTests
